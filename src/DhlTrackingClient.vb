@@ -14,6 +14,15 @@ Friend Class DhlTrackingClient
     Private Const cstrDHLURL As String = "https://eCommerce.Airborne.com/APILanding.asp"
     Private Const cstrDHLURLTest As String = "https://eCommerce.Airborne.com/APILandingTest.asp"
     ''' <summary>
+    ''' When the environment variable DHL_SERVER_URL is set, for example to http://127.0.0.1:8089,
+    ''' requests go to that server at the path of the fixed address.
+    ''' </summary>
+    Private Function ServerURL(ByVal strFixedURL As String) As String
+        Dim strServer As String = Environment.GetEnvironmentVariable("DHL_SERVER_URL")
+        If String.IsNullOrEmpty(strServer) Then Return strFixedURL
+        Return strServer.TrimEnd("/"c) & New Uri(strFixedURL).AbsolutePath
+    End Function
+    ''' <summary>
     ''' The lookbehind and lookahead keep only the text between "CDATA[" and "]]", without the
     ''' markers themselves.
     ''' </summary>
@@ -110,6 +119,7 @@ Friend Class DhlTrackingClient
     Private Sub AssembleErrorTrackingResponseObject(ByVal TransactionResults As ServiceTransaction, ByRef TrackingResponse As TrackingResponse, ByVal aryTrackingNumbers() As String)
         TrackingResponse = New TrackingResponse()
         TrackingResponse._errorMessage = TransactionResults.TransactionErrorMessage
+        TrackingResponse._errorCode = Val(TransactionResults.TransactionErrorCode)
         If aryTrackingNumbers.Length = 0 Then Exit Sub
         ReDim TrackingResponse._shipments(0 To aryTrackingNumbers.Length - 1)
         For I = 0 To aryTrackingNumbers.Length - 1
@@ -150,9 +160,9 @@ Friend Class DhlTrackingClient
 
             AssembleRequestXML(TransactionResults, aryTrackingNumbers, objDHLCredentials, testonly)
             If testonly Then
-                ServiceUtilities.PostDhlRequest(TransactionResults, cstrDHLURLTest)
+                ServiceUtilities.PostDhlRequest(TransactionResults, ServerURL(cstrDHLURLTest))
             Else
-                ServiceUtilities.PostDhlRequest(TransactionResults, cstrDHLURL)
+                ServiceUtilities.PostDhlRequest(TransactionResults, ServerURL(cstrDHLURL))
             End If
             ' This must come before AssembleTrackingResponseObject. A request-level Fault sets
             ' IsError, and the assembler then exits without reading any shipments.
