@@ -130,8 +130,8 @@ Friend Class DhlTrackingClient
     End Sub
 
     ''' <summary>
-    ''' Checks run in a fixed order: the numbers, then the courier login, then the unlock. The first
-    ''' one that fails supplies the error message.
+    ''' Checks run in a fixed order: the numbers, then the courier login, then the proxy settings,
+    ''' then the unlock. The first one that fails supplies the error message.
     ''' </summary>
     Friend Function TrackShipments(ByVal aryTrackingNumbers() As String, ByVal objDHLCredentials As DhlCredentials, ByVal DLLCredentials As LicenseGuard, testonly As Boolean) As TrackingResponse
         Dim TransactionResults As New ServiceTransaction()
@@ -148,6 +148,11 @@ Friend Class DhlTrackingClient
             End If
 
             If Not objDHLCredentials.ValidateCredentials(TransactionResults.TransactionErrorMessage) Then
+                TransactionResults.IsError = True
+                Exit Do
+            End If
+
+            If Not SharedProxy.ValidateProxy(TransactionResults.TransactionErrorMessage) Then
                 TransactionResults.IsError = True
                 Exit Do
             End If
