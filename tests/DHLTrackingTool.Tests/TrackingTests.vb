@@ -17,7 +17,7 @@ Public Class TrackingTests
         Dim response As TrackingResponse = BehindLicence().TrackRequest(New String() {"777 123 4560", "zz404"})
 
         Assert.True(response.TransactionSuccessful)
-        Assert.Contains("<TrackingNbr>7771234560</TrackingNbr><TrackingNbr>", response.RequestXMLDoc.Replace("</Shipment><Shipment>", ""))
+        Assert.Contains("<TrackingNbr>7771234560</TrackingNbr></Shipment><Shipment><TrackingNbr>ZZ404</TrackingNbr>", response.RequestXMLDoc)
         Assert.Contains("PO-4411", response.ResponseXMLDoc)
         Assert.Equal(2, response.Shipments.Length)
 
