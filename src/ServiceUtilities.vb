@@ -154,7 +154,7 @@ Module ServiceUtilities
             COMMInterface.Timeout = TimeoutMilliseconds
             COMMInterface.Method = "POST"
             ' ContentLength must be set before GetRequestStream is called.
-            COMMInterface.ContentLength = UpsTransaction.RequestBody.ToString.Length
+            COMMInterface.ContentLength = Text.Encoding.UTF8.GetByteCount(UpsTransaction.RequestBody.ToString)
             COMMInterface.ContentType = "application/x-www-form-urlencoded"
 
             If SharedProxy.ProxyEnabled Then
@@ -200,7 +200,7 @@ Module ServiceUtilities
             COMMInterface.Timeout = TimeoutMilliseconds
 
             COMMInterface.Method = "POST"
-            COMMInterface.ContentLength = FedexTransaction.RequestBody.ToString.Length
+            COMMInterface.ContentLength = Text.Encoding.UTF8.GetByteCount(FedexTransaction.RequestBody.ToString)
             COMMInterface.ContentType = "application/x-www-form-urlencoded"
 
             If SharedProxy.ProxyEnabled Then

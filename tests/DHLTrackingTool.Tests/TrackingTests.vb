@@ -105,6 +105,14 @@ Public Class TrackingTests
     End Sub
 
     <Fact>
+    Public Sub TrackRequest_WithAnAccentedNumber_PostsTheWholeRequest()
+        Dim response As TrackingResponse = BehindLicence().TrackRequest("Überweg-12")
+
+        Assert.True(response.TransactionSuccessful)
+        Assert.Equal("NO SHIPMENT FOUND FOR TRACKING NUMBER ÜBERWEG-12", response.Shipments.Single().ShipmentErrorMessage)
+    End Sub
+
+    <Fact>
     Public Sub TrackRequest_SendsOnlyTheFirst25Numbers()
         Dim numbers() As String = Enumerable.Range(1, 30).Select(Function(i) "N" & i).ToArray()
 
