@@ -242,11 +242,11 @@ Module ServiceUtilities
 
     Friend Function UnescapeXml(ByVal Value As String) As String
         If IsNothing(Value) Then Return ""
-        Value = Value.Replace("&amp;", "&")
         Value = Value.Replace("&lt;", "<")
         Value = Value.Replace("&gt;", ">")
         Value = Value.Replace("&apos;", "'")
         Value = Value.Replace("&quot;", Chr(34))
+        Value = Value.Replace("&amp;", "&")
         Return Value
     End Function
 
