@@ -133,9 +133,9 @@ Module ServiceUtilities
 
             ' On any failure the catch replaces the response with an empty document, so callers
             ' never read a partly loaded one.
-            Dim ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
-            UpsTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
-            ReadResponse.Close()
+            Using ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
+                UpsTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
+            End Using
         Catch ex As Exception
             UpsTransaction.IsError = True
             UpsTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH USPS"
@@ -174,12 +174,13 @@ Module ServiceUtilities
             End If
 
             WriteQuery = New StreamWriter(COMMInterface.GetRequestStream())
-            WriteQuery.Write(UpsTransaction.RequestBody.ToString())
-            WriteQuery.Close()
+            Using WriteQuery
+                WriteQuery.Write(UpsTransaction.RequestBody.ToString())
+            End Using
 
-            Dim ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
-            UpsTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
-            ReadResponse.Close()
+            Using ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
+                UpsTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
+            End Using
         Catch ex As Exception
             UpsTransaction.IsError = True
             UpsTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH UPS"
@@ -220,12 +221,13 @@ Module ServiceUtilities
             End If
 
             WriteQuery = New StreamWriter(COMMInterface.GetRequestStream())
-            WriteQuery.Write(FedexTransaction.RequestBody.ToString())
-            WriteQuery.Close()
+            Using WriteQuery
+                WriteQuery.Write(FedexTransaction.RequestBody.ToString())
+            End Using
 
-            Dim ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
-            FedexTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
-            ReadResponse.Close()
+            Using ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
+                FedexTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
+            End Using
         Catch ex As Exception
             FedexTransaction.IsError = True
             FedexTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
