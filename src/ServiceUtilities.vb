@@ -102,15 +102,15 @@ Module ServiceUtilities
     ''' <summary>
     ''' The request body is used as the whole URL, so this sends a GET with no body.
     ''' </summary>
-    Friend Sub SendUspsRequest(ByVal UpsTransaction As ServiceTransaction)
+    Friend Sub SendUspsRequest(ByVal UspsTransaction As ServiceTransaction)
         ' A transaction already in error is left untouched, so a chain of calls stops at the first
         ' failure.
-        If UpsTransaction.IsError Then Exit Sub
+        If UspsTransaction.IsError Then Exit Sub
         Dim NetworkCreds As NetworkCredential
         Dim COMMInterface As WebRequest
         Try
 
-            COMMInterface = WebRequest.Create(UpsTransaction.RequestBody.ToString)
+            COMMInterface = WebRequest.Create(UspsTransaction.RequestBody.ToString)
             COMMInterface.Timeout = TimeoutMilliseconds
 
             If SharedProxy.ProxyEnabled Then
@@ -134,12 +134,12 @@ Module ServiceUtilities
             ' On any failure the catch replaces the response with an empty document, so callers
             ' never read a partly loaded one.
             Using ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
-                UpsTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
+                UspsTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
             End Using
         Catch ex As Exception
-            UpsTransaction.IsError = True
-            UpsTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH USPS"
-            UpsTransaction.XMLResponse = New XmlDocument
+            UspsTransaction.IsError = True
+            UspsTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH USPS"
+            UspsTransaction.XMLResponse = New XmlDocument
         End Try
     End Sub
 
@@ -188,8 +188,8 @@ Module ServiceUtilities
         End Try
     End Sub
 
-    Friend Sub PostDhlRequest(ByVal FedexTransaction As ServiceTransaction, ByVal ConnectURL As String)
-        If FedexTransaction.IsError Then
+    Friend Sub PostDhlRequest(ByVal DhlTransaction As ServiceTransaction, ByVal ConnectURL As String)
+        If DhlTransaction.IsError Then
             Exit Sub
         End If
 
@@ -201,7 +201,7 @@ Module ServiceUtilities
             COMMInterface.Timeout = TimeoutMilliseconds
 
             COMMInterface.Method = "POST"
-            COMMInterface.ContentLength = Text.Encoding.UTF8.GetByteCount(FedexTransaction.RequestBody.ToString)
+            COMMInterface.ContentLength = Text.Encoding.UTF8.GetByteCount(DhlTransaction.RequestBody.ToString)
             COMMInterface.ContentType = "application/x-www-form-urlencoded"
 
             If SharedProxy.ProxyEnabled Then
@@ -222,16 +222,16 @@ Module ServiceUtilities
 
             WriteQuery = New StreamWriter(COMMInterface.GetRequestStream())
             Using WriteQuery
-                WriteQuery.Write(FedexTransaction.RequestBody.ToString())
+                WriteQuery.Write(DhlTransaction.RequestBody.ToString())
             End Using
 
             Using ReadResponse As New StreamReader(COMMInterface.GetResponse().GetResponseStream())
-                FedexTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
+                DhlTransaction.XMLResponse.LoadXml(ReadResponse.ReadToEnd())
             End Using
         Catch ex As Exception
-            FedexTransaction.IsError = True
-            FedexTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
-            FedexTransaction.XMLResponse = New XmlDocument
+            DhlTransaction.IsError = True
+            DhlTransaction.TransactionErrorMessage = "ERROR COMMUNICATING WITH DHL"
+            DhlTransaction.XMLResponse = New XmlDocument
         End Try
     End Sub
 
