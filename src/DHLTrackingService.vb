@@ -146,10 +146,8 @@ Public Class DHLTrackingService
     'TrackRequest Method - Sends the Tracking Request and Returns the Tracking Response
     ' Start a Tracking Request. 
     Public Function TrackRequest(ByVal TrackingNumbers() As String) As TrackingResponse
-        Dim TrackingRes As TrackingResponse
         ' The last argument, False, marks a live request; the test methods pass True.
-        TrackingRes = m_Processor.TrackShipments(TrackingNumbers, m_DefaultCredentials, m_Hasher, False)
-        Return TrackingRes
+        Return m_Processor.TrackShipments(TrackingNumbers, m_DefaultCredentials, m_Hasher, False)
     End Function
     'Overloaded Track Request Method
     ' Perform a Tracking Request for a single Tracking number
@@ -157,69 +155,53 @@ Public Class DHLTrackingService
         ' The single number is wrapped in a one-element array for the shared tracking call.
         Dim sTrackingNumberArray(0) As String
         sTrackingNumberArray(0) = TrackingNumber
-        Dim TrackingRes As TrackingResponse
-        TrackingRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, False)
-        Return TrackingRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, False)
     End Function
 
     ' Test TrackRequest Method - Sends the Tracking Number as a test request. Retrieve the test results.
     Public Function TestTrackRequest(ByVal TrackingNumber As String) As TrackingResponse
         Dim sTrackingNumberArray(0) As String
         sTrackingNumberArray(0) = TrackingNumber
-        Dim TrackingRes As TrackingResponse
-        TrackingRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
-        Return TrackingRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
     End Function
 
     'Overloaded Test request
     ' Test TrackRequest Method - Sends the Tracking Numbers as a test request. Retrieve the test results.
     Public Function TestTrackRequest(ByVal TrackingNumbers() As String) As TrackingResponse
-        Dim TrackingRes As TrackingResponse
-        TrackingRes = m_Processor.TrackShipments(TrackingNumbers, m_DefaultCredentials, m_Hasher, True)
-        Return TrackingRes
+        Return m_Processor.TrackShipments(TrackingNumbers, m_DefaultCredentials, m_Hasher, True)
     End Function
 
 
     ' Test TrackRequest Predefined Functions.
     Public Function PreDefinedTestRequest1() As TrackingResponse
-        Dim MasterRes As TrackingResponse
         Dim sTrackingNumberArray(0) As String
         ' A fixed number, sent with the test flag set.
         sTrackingNumberArray(0) = "1231230011"
-        MasterRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
-        Return MasterRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
     End Function
 
     Public Function PreDefinedTestRequest2() As TrackingResponse
-        Dim MasterRes As TrackingResponse
         Dim sTrackingNumberArray(0) As String
         sTrackingNumberArray(0) = "2342340011"
-        MasterRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
-        Return MasterRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
     End Function
 
     Public Function PreDefinedTestRequest3() As TrackingResponse
-        Dim MasterRes As TrackingResponse
         Dim sTrackingNumberArray(0) As String
         sTrackingNumberArray(0) = "5675670011"
-        MasterRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
-        Return MasterRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
     End Function
 
     Public Function PreDefinedTestRequest4() As TrackingResponse
-        Dim MasterRes As TrackingResponse
         Dim sTrackingNumberArray(0) As String
         sTrackingNumberArray(0) = "7897890011"
-        MasterRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
-        Return MasterRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
     End Function
 
     Public Function PreDefinedTestRequest5() As TrackingResponse
-        Dim MasterRes As TrackingResponse
         Dim sTrackingNumberArray(0) As String
         sTrackingNumberArray(0) = "8198190011"
-        MasterRes = m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
-        Return MasterRes
+        Return m_Processor.TrackShipments(sTrackingNumberArray, m_DefaultCredentials, m_Hasher, True)
     End Function
 
 End Class
