@@ -27,7 +27,6 @@ Friend Class DhlTrackingClient
     ''' markers themselves.
     ''' </summary>
     Private Const cstrRegExFindMessage As String = "(?<=(?:CDATA\[)).*(?=(?:\]\]))"
-    Private Shared rxRegExFindMessage As Regex
 
     ''' <summary>
     ''' Cleans the number in place through ByRef, so the array slot is rewritten to the value that
@@ -289,7 +288,6 @@ Friend Class DhlTrackingClient
                     If xnRecord.SelectNodes("./ShipmentAcknowledged/Date").Count <> 0 Then TrackingResponse._shipments(I)._atHome._shipmentAcknowledgedDate = processvalue(xnRecord.SelectSingleNode("./ShipmentAcknowledged/Date").InnerText)
                     If xnRecord.SelectNodes("./ShipmentAcknowledged/Time").Count <> 0 Then TrackingResponse._shipments(I)._atHome._shipmentAcknowledgedTime = processvalue(xnRecord.SelectSingleNode("./ShipmentAcknowledged/Time").InnerText)
                     If xnRecord.SelectNodes("./TenderedUSPS/Date").Count <> 0 Then TrackingResponse._shipments(I)._atHome._tenderedByUspsDate = processvalue(xnRecord.SelectSingleNode("./TenderedUSPS/Date").InnerText)
-                    If xnRecord.SelectNodes("./TenderedUSPS/Time").Count <> 0 Then TrackingResponse._shipments(I)._atHome._tenderedByUspsTime = processvalue(xnRecord.SelectSingleNode("./TenderedUSPS/Time").InnerText)
                     If xnRecord.SelectNodes("./TenderedUSPS/Time").Count <> 0 Then TrackingResponse._shipments(I)._atHome._tenderedByUspsTime = processvalue(xnRecord.SelectSingleNode("./TenderedUSPS/Time").InnerText)
 
                     xnSubNodeList = xnRecord.SelectNodes("./TrackingHistory/Status")
